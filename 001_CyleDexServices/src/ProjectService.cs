@@ -37,6 +37,8 @@ namespace CyleDex.Services {
         private string _FolderID;
         private string _DocumentTypeID;
         private string _ScriptName;
+        private Guid? _BeforeScriptID;
+        private Guid? _AfterScriptID;
 
         public ImportRequest() {
         }
@@ -88,6 +90,22 @@ namespace CyleDex.Services {
                 _ScriptName = value;
             }
         }
+
+        [DataMember]
+        public Guid? BeforeScriptID {
+            get { return _BeforeScriptID; }
+            set {
+                _BeforeScriptID = value;
+            }
+        }
+
+        [DataMember]
+        public Guid? AfterScriptID {
+            get { return _AfterScriptID; }
+            set {
+                _AfterScriptID = value;
+            }
+        }
     }
 
     [ServiceContract(Namespace = "http://schemas.vendor.example/v5.3.0/services")]
@@ -101,7 +119,7 @@ namespace CyleDex.Services {
         }
 
         [OperationContract]
-        ServiceResponse<Guid?> ImportProjectFile(ImportRequest req);
+        ServiceResponse<Jade.Services.Tasks.TaskDTO> ImportProjectFile(ImportRequest req);
 
         [OperationContract]
         ServiceResponse<ProjectFileDTO> GetProjectFile(int entID);
@@ -116,8 +134,8 @@ namespace CyleDex.Services {
             return base.Invoke<ServiceResponse<ProjectFileDTO>>(service => service.GetProjectFile(entID));
         }
 
-        ServiceResponse<Guid?> IProjectService.ImportProjectFile(ImportRequest req) {
-            return base.Invoke<ServiceResponse<Guid?>>(service => service.ImportProjectFile(req));
+        ServiceResponse<Jade.Services.Tasks.TaskDTO> IProjectService.ImportProjectFile(ImportRequest req) {
+            return base.Invoke<ServiceResponse<Jade.Services.Tasks.TaskDTO>>(service => service.ImportProjectFile(req));
         }
     }
 }

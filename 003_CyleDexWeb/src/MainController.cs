@@ -49,7 +49,7 @@ namespace CyleDex.Web {
         private string GetUploadedFilePath(string fileName) {
             string uploadsPath = string.Format("{0}\\Uploads", ClientEnvironment.WorkingDirectory);
             string filePath = string.Format("{0}\\{1}", uploadsPath, fileName);
-            string basePath = System.IO.Path.GetFullPath(uploadsPath).TrimEnd('\\') + "\\";
+            string basePath = System.IO.Path.GetFullPath(uploadsPath).TrimEnd(System.IO.Path.DirectorySeparatorChar) + System.IO.Path.DirectorySeparatorChar;
             if (!System.IO.Path.GetFullPath(filePath).StartsWith(basePath, StringComparison.OrdinalIgnoreCase)) {
                 throw new HttpException(400, "Invalid file name.");
             }

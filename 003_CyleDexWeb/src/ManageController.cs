@@ -19,7 +19,7 @@ namespace CyleDex.Web {
         [HttpGet()]
         public ActionResult DownloadTranslations() {
             Manage.ExportRequest request = new Manage.ExportRequest();
-            ServiceResponse<Jade.Services.Contracts.ExportResponse> response = ((Manage.IManageService)new Manage.ManageServiceClient()).ExportTranslations(request);
+            ServiceResponse<Manage.ExportDTO> response = ((Manage.IManageService)new Manage.ManageServiceClient()).ExportTranslations(request);
             if (response.HasError) {
                 RuleViolationManager.Throw(response.Error);
             }
@@ -50,7 +50,7 @@ namespace CyleDex.Web {
         private string GetUploadedFilePath(string fileName) {
             string uploadsPath = string.Format("{0}\\Uploads", ClientEnvironment.WorkingDirectory);
             string filePath = string.Format("{0}\\{1}", uploadsPath, fileName);
-            string basePath = System.IO.Path.GetFullPath(uploadsPath).TrimEnd('\\') + "\\";
+            string basePath = System.IO.Path.GetFullPath(uploadsPath).TrimEnd(System.IO.Path.DirectorySeparatorChar) + System.IO.Path.DirectorySeparatorChar;
             if (!System.IO.Path.GetFullPath(filePath).StartsWith(basePath, System.StringComparison.OrdinalIgnoreCase)) {
                 throw new HttpException(400, "Invalid file name.");
             }

@@ -36,7 +36,7 @@ namespace CyleDex.Services.Manage {
         ServiceResponse<ExportDTO> ExportTranslations(ExportRequest req);
 
         [OperationContract]
-        ServiceResponse<Guid?> ImportTranslations(PackageDTO package);
+        ServiceResponse<Jade.Services.Tasks.TaskDTO> ImportTranslations(PackageDTO package);
 
         [OperationContract]
         ServiceResponse<TranslationCollection> ListTranslations();
@@ -51,8 +51,8 @@ namespace CyleDex.Services.Manage {
             return base.Invoke<ServiceResponse<ExportDTO>>(service => service.ExportTranslations(req));
         }
 
-        ServiceResponse<Guid?> IManageService.ImportTranslations(PackageDTO package) {
-            return base.Invoke<ServiceResponse<Guid?>>(service => service.ImportTranslations(package));
+        ServiceResponse<Jade.Services.Tasks.TaskDTO> IManageService.ImportTranslations(PackageDTO package) {
+            return base.Invoke<ServiceResponse<Jade.Services.Tasks.TaskDTO>>(service => service.ImportTranslations(package));
         }
 
         ServiceResponse<TranslationCollection> IManageService.ListTranslations() {

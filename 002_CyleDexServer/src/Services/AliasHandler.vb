@@ -84,7 +84,7 @@ Namespace Services
 			Throw New ImportException()
 		End Sub
 
-		Private Sub AddInfo(item As Translation.Alias, level As TaskMessageLevel, fmt As String, ParamArray args() As Object)
+		Private Overloads Sub AddInfo(item As Translation.Alias, level As TaskMessageLevel, fmt As String, ParamArray args() As Object)
 			Dim msg = New TaskMessageDTO(level, fmt, args)
 			msg.AddInfo("Name: {0}", item.Name)
 			If item.HasPath Then msg.AddInfo("Path: {0}", item.Path)

@@ -582,6 +582,25 @@ Namespace Services
 			DAO.SetObject(col.Id, val)
 		End Sub
 
+		Private Sub ImportSSL(ByVal tc As Translation.Column, ByVal token As JToken, ByVal col As ExtensionColumn)
+			Dim val As Nullable(Of Integer) = Nothing
+
+			If HasNullValue(tc.Member, token) = False Then
+				Dim key As String = CStr(token).Trim()
+				' The item is matched by name without regard to case. No match follows the error
+				' mode.
+				Dim item = col.ListItems.FirstOrDefault(Function(li) String.Equals(li.Name, key, StringComparison.OrdinalIgnoreCase))
+				If item Is Nothing Then
+					OnError(tc, col, "List item not found: {0}", key)
+					Return
+				End If
+
+				val = item.Id
+			End If
+
+			ImportValue(col, val)
+		End Sub
+
 		Private Sub ImportEntityRef(ByVal tc As Translation.Column, ByVal token As JToken, ByVal col As ExtensionColumn)
 			Dim val As Nullable(Of Integer) = Nothing
 

@@ -40,6 +40,8 @@ Namespace Services
 		Private ReadOnly Validations As New ValidationHandler(Me)
 		Private ReadOnly Variables As New VariableHandler(Me)
 
+		Private Shared ReadOnly Log As Jade.Logging.ILog = Jade.Logging.LogManager.GetLogger(GetType(ImportTask))
+
 		'*****************************************************************************************************
 		' Constructor
 		'*****************************************************************************************************

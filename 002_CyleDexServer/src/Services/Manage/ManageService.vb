@@ -25,7 +25,7 @@ Namespace Services.Manage
         ''' ZIP.
         ''' </summary>
         <ServiceOperation>
-        Friend Function ExportTranslations(req As Global.CyleDex.Services.Manage.ExportRequest) As ServiceResponse(Of Contracts.ExportResponse) Implements Global.CyleDex.Services.Manage.IManageService.ExportTranslations
+        Friend Function ExportTranslations(req As Global.CyleDex.Services.Manage.ExportRequest) As ServiceResponse(Of Global.CyleDex.Services.Manage.ExportDTO) Implements Global.CyleDex.Services.Manage.IManageService.ExportTranslations
             Dim pluginID As Guid = CyleDexServer.GetPlugin.PluginID.Value
 
             ' Save to temp directory on server ...
@@ -34,7 +34,7 @@ Namespace Services.Manage
 
             ' A new GUID as the base name keeps concurrent exports from overwriting each other.
             ' The extension is set once the output kind is known.
-            Dim rsp As New Contracts.ExportResponse() With {
+            Dim rsp As New Global.CyleDex.Services.Manage.ExportDTO() With {
                 .FilePath = Path.Combine(workPath, Guid.NewGuid.ToString("D"))
             }
 
@@ -90,7 +90,7 @@ Namespace Services.Manage
 
             End Using
 
-            Return New ServiceResponse(Of Contracts.ExportResponse)(rsp)
+            Return New ServiceResponse(Of Global.CyleDex.Services.Manage.ExportDTO)(rsp)
 
         End Function
 
