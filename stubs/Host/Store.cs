@@ -106,7 +106,8 @@ namespace HostStandIn {
             }
         }
 
-        public static object Create(Type type) => Activator.CreateInstance(type, true);
+        public static object Create(Type type, params object[] args) =>
+            args.Length == 0 ? Activator.CreateInstance(type, true) : Activator.CreateInstance(type, args);
 
         static List<Type> FindTypes() {
             var host = typeof(HostRuntime).Assembly.GetName().Name;

@@ -203,3 +203,39 @@ namespace ProspectDirector.Web.UI.FeatureSets.Editors.Modifiers {
     public sealed class RequiredAttribute : Attribute {
     }
 }
+
+namespace HostStandIn {
+    using System.Linq;
+    using Jade.Server.Licensing;
+    using Jade.Server.Services.Tasks;
+    using Newtonsoft.Json.Converters;
+
+    // What the host shows beside the plug-in: a task's status, the products' licence properties
+    // and the registered feature sets with the values each feature loads for a new action.
+    public sealed class HostController : Controller {
+        static ActionResult Json(object data) => new ContentResult {
+            Content = JsonConvert.SerializeObject(data, Formatting.Indented, new StringEnumConverter()),
+            ContentType = "application/json"
+        };
+
+        [HttpGet]
+        public ActionResult Task(Guid id) => Json(ServiceTask.GetStatus(id) ?? throw new HttpException(404, $"Task not found: {id}"));
+
+        [HttpGet]
+        public ActionResult License() => Json(ProductRegistry.Products.Select(p => new { p.Name, Properties = p.GetProperties() }));
+
+        [HttpGet]
+        public ActionResult FeatureSets() => Json(Configuration.Current.FeatureSets.Select(set => new {
+            Action = set.Name,
+            Groups = set.Groups.Select(group => new {
+                group.ID,
+                group.Name,
+                Features = group.Features.Select(type => {
+                    var feature = HostRuntime.Create(type, new TargetContext(HostRuntime.Create(set.ActionType)));
+                    type.GetMethod("Load").Invoke(feature, null);
+                    return new { Feature = type.Name, Values = feature };
+                })
+            })
+        }));
+    }
+}
