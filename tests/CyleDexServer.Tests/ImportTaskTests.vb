@@ -11,7 +11,7 @@ Public Class ImportTaskTests
     Private Shared ReadOnly BeforeRules As Guid = New Guid("b0e1c2d3-0000-4000-8000-000000000001")
     Private Shared ReadOnly AfterRules As Guid = New Guid("b0e1c2d3-0000-4000-8000-000000000002")
 
-    Private Shared ReadOnly Portfolio As XElement =
+    Friend Shared ReadOnly Portfolio As XElement =
         <translation>
             <versions path="Meta.Version">
                 <version>2.0</version>
