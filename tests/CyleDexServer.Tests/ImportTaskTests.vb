@@ -47,11 +47,11 @@ Public Class ImportTaskTests
                     </references>
                 </extensions>
                 <entity type="project">
-                    <base path="Projects"/>
+                    <base path="Projects" take="2"/>
                     <id path="Ref"/>
                     <name path="Title"/>
                     <description path="About" optional="true"/>
-                    <extensions id="project"/>
+                    <extensions id="project"><base path="@"/></extensions>
                     <entity type="task"><base path="Tasks"/><name path="Name"/></entity>
                 </entity>
             </entities>
@@ -65,7 +65,8 @@ Public Class ImportTaskTests
         'Milestones': [{'Title': 'Kickoff', 'Due': '2024-04-01'}, {'Title': 'Launch', 'Due': 'TBD'}],
         'Projects': [
             {'Kind': 'project', 'Ref': 'A', 'Title': 'Alpha', 'About': 'First', 'Code': 'A-1', 'Lead': 'b', 'Tasks': [{'Name': 'Design'}]},
-            {'Kind': 'sub-project', 'Ref': 'B', 'Title': 'Beta', 'Code': 'B-1', 'Lead': 'A', 'Tasks': []}],
+            {'Kind': 'sub-project', 'Ref': 'B', 'Title': 'Beta', 'Code': 'B-1', 'Lead': 'A', 'Tasks': []},
+            {'Kind': 'project', 'Ref': 'C', 'Title': 'Gamma'}],
         'Total': 2,
         'Prospect_Snapshot': {'Data': {'Metadata': {'Name': 'Plan.json'}}}}"
 
@@ -112,6 +113,7 @@ Public Class ImportTaskTests
         Assert.Equal(1, alpha.ParentId)
         Assert.Equal("First", alpha.Description)
         Assert.Equal(alpha.Id, design.ParentId)
+        Assert.Equal(4, HostStore.Data.Entities.Count)
         Assert.Equal("A-1", Row(3, alpha.Id)(21))
         Assert.Equal(beta.Id, Row(3, alpha.Id)(22))
         Assert.Equal(alpha.Id, Row(3, beta.Id)(22))
