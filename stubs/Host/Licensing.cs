@@ -9,8 +9,7 @@ using Jade.Services.Licensing;
 namespace Jade.Core.Licensing {
     public enum LicenseStatus {
         Valid,
-        NotLicensed,
-        Expired
+        NotLicensed
     }
 
     public sealed class ProductStatus {
@@ -32,11 +31,9 @@ namespace Jade.Core.Licensing {
         public Guid ID { get; }
         public string Name { get; }
 
-        public ProductStatus GetStatus() {
-            var license = ProductRegistry.GetLicense(ID, true);
-            if (license == null) return new ProductStatus(LicenseStatus.NotLicensed, $"{Name} is not licensed.");
-            return license.IsExpired ? new ProductStatus(LicenseStatus.Expired, $"{Name} license has expired.") : new ProductStatus(LicenseStatus.Valid, "Valid");
-        }
+        public ProductStatus GetStatus() => ProductRegistry.GetLicense(ID, true) == null
+            ? new ProductStatus(LicenseStatus.NotLicensed, $"{Name} is not licensed.")
+            : new ProductStatus(LicenseStatus.Valid, "Valid");
 
         public virtual LicensePropertyCollection GetProperties() {
             var list = new LicensePropertyCollection();
