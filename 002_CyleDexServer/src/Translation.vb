@@ -378,11 +378,10 @@ Friend NotInheritable Class Translation
             Next
         End Sub
         Private Shared Function ToRegex(p As String) As Regex
-            ' Only * and ? are converted, to .* and . respectively. All other characters reach
-            ' Regex as written, so a '.' matches any character. Anchors force a whole-value,
-            ' case-sensitive match, for example "AB*" becomes "^AB.*$" and matches "ABC" but
-            ' not "xABC".
-            Return New Regex("^" & p.Replace("*", ".*").Replace("?", ".") & "$")
+            ' Only * and ? are converted, to .* and . respectively. All other characters are
+            ' escaped, so a '.' matches only itself. Anchors force a whole-value, case-sensitive
+            ' match, for example "AB*" becomes "^AB.*$" and matches "ABC" but not "xABC".
+            Return New Regex("^" & Regex.Escape(p).Replace("\*", ".*").Replace("\?", ".") & "$")
         End Function
     End Class
 

@@ -60,6 +60,10 @@ Public Class ImportRuleTests
         status = RunImport(<translation><versions><version>1.0</version></versions><validate path="Kinds[*]" on-error="warn"><value>a</value></validate></translation>, json)
         Assert.True(status.Complete)
         Assert.Contains("Warning: Found unexpected values: | Path: Kinds[*] | Value: 'b1' | Value: 'c'", Messages(status))
+
+        ' Pattern characters other than * and ? match only themselves.
+        status = RunImport(<translation><versions><version>1.0</version></versions><validate path="Kinds[*]" on-error="warn"><pattern>b.</pattern><pattern>[c</pattern></validate></translation>, json)
+        Assert.Contains("Warning: Found unexpected values: | Path: Kinds[*] | Value: 'a' | Value: 'b1' | Value: 'c'", Messages(status))
     End Sub
 
     ''' <summary>
@@ -73,6 +77,7 @@ Public Class ImportRuleTests
     <InlineData("budget", "'-1.5e3'", "-1500")>
     <InlineData("budget", "'abc'", "Warning: Invalid decimal value: abc")>
     <InlineData("headcount", "'1.0'", "Warning: Invalid integer value: 1.0")>
+    <InlineData("headcount", "12345678901", "Warning: Invalid integer value: 12345678901")>
     <InlineData("population", "' 12345678901 '", "12345678901")>
     <InlineData("started", "'1700-01-01'", "Warning: Date must not be before")>
     <InlineData("started", "'someday'", "Warning: Invalid date value: someday")>
@@ -115,6 +120,18 @@ Public Class ImportRuleTests
         Assert.True(status.Failed)
         Assert.Contains("Error: Task is not a valid child type for Portfolio. | Entity Type: task", Messages(status))
         Assert.Single(HostStore.Data.Entities)
+    End Sub
+
+    <Fact>
+    Public Sub ChildOnItsParentsTokenGetsItsOwnReferences()
+        Dim status = RunImport(
+            <translation><versions><version>1.0</version></versions><entities>
+                <extensions id="p"><references><extension id="project_info"><map><member path="Lead" optional="true"/><column id="lead"/></map></extension></references></extensions>
+                <entity type="project"><base path="Projects"/><name path="Title"/><extensions id="p"/><entity type="task"/></entity>
+            </entities></translation>, "{'CyleDex_Version': '1.0', 'Projects': [{'Title': 'Alpha'}]}")
+        Assert.True(status.Complete, Messages(status))
+        Dim alpha = HostStore.Data.Entities.Single(Function(e) e.Name = "Alpha")
+        Assert.Equal(alpha.Id, HostStore.Data.ExtensionRows.Single().EntityId)
     End Sub
 
     <Fact>

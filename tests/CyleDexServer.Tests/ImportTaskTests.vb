@@ -55,7 +55,7 @@ Public Class ImportTaskTests
                     <entity type="task"><base path="Tasks"/><name path="Name"/></entity>
                 </entity>
             </entities>
-            <context><map><member path="Total"/><var id="project-count"/></map></context>
+            <context><map><member path="Total"/><var id="project-count"/></map><map><member path="Info.Population"/><var id="population"/></map></context>
         </translation>
 
     Private Const PortfolioJson As String = "{
@@ -134,6 +134,7 @@ Public Class ImportTaskTests
         Dim response = JObject.Parse(status.Tags("response"))
         Assert.Equal("After rules ran.", response("ScriptAlerts")(0).Value(Of String)())
         Assert.Equal(2, response("Context")("project-count").Value(Of Integer)())
+        Assert.Equal(9000000000L, response("Context")("population").Value(Of Long)())
         Assert.Equal("rules", response("Context")("imported-by").Value(Of String)())
     End Sub
 

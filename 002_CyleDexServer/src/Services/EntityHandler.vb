@@ -15,6 +15,9 @@ Namespace Services
 
 
     Private ReadOnly RefIDs As Dictionary(Of String, Integer)
+    ' The reference pass finds each entity by its item and JSON token, as a child item can derive
+    ' the same reference ID as its parent.
+    Private ReadOnly EntityIDs As New Dictionary(Of Tuple(Of Entity, String), Integer)
 
 
     Friend Sub New(task As ImportTask)
@@ -42,8 +45,7 @@ Namespace Services
     ''' <summary>
     ''' Runs two passes over the same items. The first creates every entity and records its
     ''' reference ID; the second reloads each entity and imports references, so a reference can
-    ''' point to an entity defined later in the file. Both passes must derive identical reference
-    ''' IDs from the same JSON.
+    ''' point to an entity defined later in the file.
     ''' </summary>
     Friend Sub Import()
 
@@ -110,12 +112,12 @@ Namespace Services
       Dim refID = GetID(item, parent)
       If refs Then
         ' Load entity for reference import
-        Dim entID = GetEntityID(refID)
+        Dim entID As Integer
         ' Reached only in the reference pass; a missing ID means the creation pass recorded no
-        ' entity under this reference ID.
-        If Not entID.HasValue Then Fail(item, "Failed to determine Entity ID.")
-        ent = EntityBase.Load(entID.Value)
-        If ent Is Nothing Then Fail(item, "Entity not found: {0}", entID.Value)
+        ' entity for this item and token.
+        If Not Me.EntityIDs.TryGetValue(Tuple.Create(item, parent.Path), entID) Then Fail(item, "Failed to determine Entity ID.")
+        ent = EntityBase.Load(entID)
+        If ent Is Nothing Then Fail(item, "Entity not found: {0}", entID)
       Else
         ' Create and save entity
         Dim name = GetName(item, parent, entType)
@@ -125,6 +127,7 @@ Namespace Services
         SetSecurity(ent, Entity)
         Entity.Components.Add(ent)
         Me.RefIDs(refID) = ent.Id
+        Me.EntityIDs(Tuple.Create(item, parent.Path)) = ent.Id
       End If
 
       Try

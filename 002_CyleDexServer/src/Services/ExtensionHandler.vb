@@ -532,13 +532,13 @@ Namespace Services
 			Dim val As Nullable(Of Integer) = Nothing
 
 			If HasNullValue(tc.Member, token) = False Then
-				If token.Type = JTokenType.Integer Then
+				If token.Type = JTokenType.Integer AndAlso CType(token, Long) >= Integer.MinValue AndAlso CType(token, Long) <= Integer.MaxValue Then
 					val = token.ToObject(Of Integer)()
 				Else
 					Dim text As String = CStr(token).Trim()
 					Dim [integer] As Integer
-					' Strings that are out of range or contain a fractional part, such as "1.0",
-					' fail here and follow the column's error mode.
+					' Integers and strings that are out of range, or strings that contain a
+					' fractional part, such as "1.0", fail here and follow the column's error mode.
 					If Integer.TryParse(text, [integer]) Then
 						val = [integer]
 					Else

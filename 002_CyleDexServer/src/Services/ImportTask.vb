@@ -283,22 +283,24 @@ Namespace Services
 
 			' Update the file.
 			Dim pf As File
-			' A checked-out document is replaced in place. Otherwise a new document is added and
-			' its id is stored in the metadata file attribute, so the next import can find it.
-			If (currentFile IsNot Nothing) AndAlso (currentFile.Status = EntityStatus.Checkout) Then
-				ReplaceFile(currentFile, fileName, filePath)
-				pf = currentFile
-			Else
-				pf = AddFile(folder, fileName, filePath)
-				If (metadata Is Nothing) Then metadata = System.Xml.Linq.XDocument.Parse("<metadata/>")
-				metadata.Root.@file = pf.Id.ToString()
-				ef.SetMetadataXML(metadata)
-			End If
-
-			' Remove temporary file.
-			If (Not String.Equals(filePath, Request.FilePath, StringComparison.OrdinalIgnoreCase)) Then
-				System.IO.File.Delete(filePath)
-			End If
+			Try
+				' A checked-out document is replaced in place. Otherwise a new document is added and
+				' its id is stored in the metadata file attribute, so the next import can find it.
+				If (currentFile IsNot Nothing) AndAlso (currentFile.Status = EntityStatus.Checkout) Then
+					ReplaceFile(currentFile, fileName, filePath)
+					pf = currentFile
+				Else
+					pf = AddFile(folder, fileName, filePath)
+					If (metadata Is Nothing) Then metadata = System.Xml.Linq.XDocument.Parse("<metadata/>")
+					metadata.Root.@file = pf.Id.ToString()
+					ef.SetMetadataXML(metadata)
+				End If
+			Finally
+				' Remove temporary file.
+				If (Not String.Equals(filePath, Request.FilePath, StringComparison.OrdinalIgnoreCase)) Then
+					System.IO.File.Delete(filePath)
+				End If
+			End Try
 
 			' Return the Document ID.
 			Return pf.Id

@@ -59,10 +59,11 @@ Namespace Services
         Case JTokenType.Date
           Args.Context(item.ID) = CType(baseToken, DateTime)
         Case JTokenType.Float
-          ' Floats are stored as Decimal and integers as 32-bit Integer.
+          ' Floats are stored as Decimal and integers as 32-bit Integer, or as Long beyond its range.
           Args.Context(item.ID) = CType(baseToken, Decimal)
         Case JTokenType.Integer
-          Args.Context(item.ID) = CType(baseToken, Integer)
+          Dim value = CType(baseToken, Long)
+          Args.Context(item.ID) = If(value < Integer.MinValue OrElse value > Integer.MaxValue, CObj(value), CInt(value))
         Case JTokenType.String
           Args.Context(item.ID) = CType(baseToken, String)
       End Select

@@ -141,7 +141,7 @@ Namespace Services.Manage
                                          Case XmlSeverityType.Warning
                                              AddWarn("Line {0}, {1}", e.Exception.LineNumber, e.Exception.Message)
                                          Case XmlSeverityType.Error
-                                             AddWarn("Line {0}, {1}", e.Exception.LineNumber, e.Exception.Message)
+                                             AddError("Line {0}, {1}", e.Exception.LineNumber, e.Exception.Message)
                                      End Select
                                      ' Warnings count as well as errors, so any reported issue
                                      ' fails the file.
