@@ -38,7 +38,7 @@ Friend NotInheritable Class Translation
     'Get the metadata node.
     Friend Function GetMetadata() As XElement
         ' First throws InvalidOperationException when the root has no versions element.
-        Return Me.Document.Root.Elements(XName.Get("versions", "")).First()
+        Return Me.Document.Root.<versions>.First()
     End Function
 
     'Get the version path.
@@ -53,35 +53,35 @@ Friend NotInheritable Class Translation
     Friend Sub Populate()
 
         'Create the aliases.
-        For Each e In Me.Document.Root.Elements(XName.Get("aliases", "")).Elements(XName.Get("alias", ""))
+        For Each e In Me.Document.Root.<aliases>.<alias>
             ' Populate appends without clearing, so a second call duplicates every list entry.
             Me.Aliases.Add(New [Alias](e))
         Next
 
         'Create the validation rules.
-        For Each e In Me.Document.Root.Elements(XName.Get("validate", ""))
+        For Each e In Me.Document.Root.<validate>
             Me.Validations.Add(New Validation(e))
         Next
 
         'Create the extensions.
-        For Each e In Me.Document.Root.Elements(XName.Get("extension", ""))
+        For Each e In Me.Document.Root.<extension>
             Me.Extensions.Add(New Extension(e))
         Next
 
         'Create the extension grouop definitions.
-        For Each e In Me.Document.Root.Elements(XName.Get("entities", "")).Elements(XName.Get("extensions", ""))
+        For Each e In Me.Document.Root.<entities>.<extensions>
             Me.AddGroup(New ExtensionGroup(e))
         Next
 
         'Create the entity definitions.
-        For Each e In Me.Document.Root.Elements(XName.Get("entities", "")).Elements(XName.Get("entity", ""))
+        For Each e In Me.Document.Root.<entities>.<entity>
             ' This loop must stay after the group loop above, because each Entity resolves its
             ' group references through GroupMap while it is being constructed.
             Me.Entities.Add(New Entity(e, Me))
         Next
 
         'Create the content variables.
-        For Each e In Me.Document.Root.Elements(XName.Get("context", "")).Elements(XName.Get("map", "")).Elements(XName.Get("var", ""))
+        For Each e In Me.Document.Root.<context>.<map>.<var>
             Me.Variables.Add(New Variable(e))
         Next
 
@@ -115,17 +115,17 @@ Friend NotInheritable Class Translation
             Me._Type = e.@type
             ' FirstOrDefault passes Nothing when there is no base element, and BasePath then
             ' keeps all its defaults.
-            Me._Base = New BasePath(e.Elements(XName.Get("base", "")).FirstOrDefault)
-            Me._ID = New Member(e.Elements(XName.Get("id", "")).FirstOrDefault)
-            Me._Name = New Member(e.Elements(XName.Get("name", "")).FirstOrDefault)
-            Me._Description = New Member(e.Elements(XName.Get("description", "")).FirstOrDefault)
-            For Each aliasElem In e.Elements(XName.Get("alias", ""))
+            Me._Base = New BasePath(e.<base>.FirstOrDefault)
+            Me._ID = New Member(e.<id>.FirstOrDefault)
+            Me._Name = New Member(e.<name>.FirstOrDefault)
+            Me._Description = New Member(e.<description>.FirstOrDefault)
+            For Each aliasElem In e.<alias>
                 Me.Aliases.Add(New [Alias](aliasElem))
             Next
-            For Each grpElem In e.Elements(XName.Get("extensions", ""))
+            For Each grpElem In e.<extensions>
                 Me.Groups.Add(New GroupReference(grpElem, Me, translation))
             Next
-            For Each entElem In e.Elements(XName.Get("entity", ""))
+            For Each entElem In e.<entity>
                 ' Nested entities recurse with the same translation, so their group references
                 ' resolve against the top-level group definitions.
                 Me.Entities.Add(New Entity(entElem, translation))
@@ -142,7 +142,7 @@ Friend NotInheritable Class Translation
         Friend Sub New(e As XElement, entity As Entity, translation As Translation)
             MyBase.New(e)
             Me._ID = e.@id
-            Me._Base = New BasePath(e.Elements(XName.Get("base", "")).FirstOrDefault)
+            Me._Base = New BasePath(e.<base>.FirstOrDefault)
             ' The indexer throws KeyNotFoundException when no extension group with this id was
             ' defined under entities, and a missing id attribute throws ArgumentNullException.
             ' Group definitions must therefore be loaded before any entity is built. Lookup
@@ -160,10 +160,10 @@ Friend NotInheritable Class Translation
         Friend ReadOnly Property References As New List(Of Extension)
         Friend Sub New(e As XElement)
             Me._ID = e.@id
-            For Each extElem In e.Elements(XName.Get("extension", ""))
+            For Each extElem In e.<extension>
                 Me.Extensions.Add(New Extension(extElem))
             Next
-            For Each refElem In e.Elements(XName.Get("references", "")).Elements(XName.Get("extension", ""))
+            For Each refElem In e.<references>.<extension>
                 Me.References.Add(New Extension(refElem))
             Next
         End Sub
@@ -177,8 +177,8 @@ Friend NotInheritable Class Translation
         Friend Sub New(e As XElement)
             MyBase.New(e)
             Me._ID = e.@id
-            Me._Base = New BasePath(e.Elements(XName.Get("base", "")).FirstOrDefault)
-            For Each colElem In e.Elements(XName.Get("map", "")).Elements(XName.Get("column", ""))
+            Me._Base = New BasePath(e.<base>.FirstOrDefault)
+            For Each colElem In e.<map>.<column>
                 Me.Columns.Add(New Column(colElem, Me))
             Next
         End Sub
@@ -208,7 +208,7 @@ Friend NotInheritable Class Translation
             ' same parent, not from the node itself. Every column or var in one map therefore
             ' shares that member. First throws InvalidOperationException when the parent has
             ' none.
-            Me._Member = New Member(e.Parent.Elements(XName.Get("member", "")).First)
+            Me._Member = New Member(e.Parent.<member>.First)
         End Sub
     End Class
 
@@ -259,7 +259,7 @@ Friend NotInheritable Class Translation
             If (e.@path IsNot Nothing) Then
                 path = e.@path
             Else
-                path = e.Elements(XName.Get("path", "")).FirstOrDefault()?.Value.Trim()
+                path = e.<path>.FirstOrDefault()?.Value.Trim()
             End If
             If (String.IsNullOrWhiteSpace(path)) Then Return Nothing Else Return path
         End Function
@@ -289,7 +289,7 @@ Friend NotInheritable Class Translation
             If (e.@value IsNot Nothing) Then
                 value = e.@value
             Else
-                value = e.Elements(XName.Get("value", "")).FirstOrDefault()?.Value.Trim()
+                value = e.<value>.FirstOrDefault()?.Value.Trim()
             End If
             If (String.IsNullOrWhiteSpace(value)) Then Return Nothing Else Return value
         End Function
@@ -339,7 +339,7 @@ Friend NotInheritable Class Translation
             If (e.@nulls IsNot Nothing) Then
                 text = e.@nulls
             Else
-                text = e.Elements(XName.Get("nulls", "")).FirstOrDefault()?.Value
+                text = e.<nulls>.FirstOrDefault()?.Value
             End If
             If (Not String.IsNullOrWhiteSpace(text)) Then
                 ' For example, " N/A, ,null " yields {"N/A", "null"}. Blank entries are
@@ -370,10 +370,10 @@ Friend NotInheritable Class Translation
             ' Validation derives from PathNode rather than OnErrorNode, so it reads its error
             ' policy through the shared helper.
             Me._OnError = Translation.OnErrorNode.GetErrorMode(e)
-            For Each p As String In e.Elements(XName.Get("pattern", "")).Select(Function(x) x.Value)
+            For Each p As String In e.<pattern>.Select(Function(x) x.Value)
                 If (Not String.IsNullOrWhiteSpace(p)) Then Me.Patterns.Add(ToRegex(p))
             Next
-            For Each v As String In e.Elements(XName.Get("value", "")).Select(Function(x) x.Value)
+            For Each v As String In e.<value>.Select(Function(x) x.Value)
                 If (Not String.IsNullOrWhiteSpace(v)) Then Me.Values.Add(v)
             Next
         End Sub
@@ -391,7 +391,7 @@ Friend NotInheritable Class Translation
     ''' </summary>
     ''' <returns>The IEnumerable of version strings found in the translation file.</returns>
     Friend Iterator Function GetVersions() As IEnumerable(Of String)
-        For Each e In Me.GetMetadata().Elements(XName.Get("version", ""))
+        For Each e In Me.GetMetadata().<version>
             ' Being an iterator, this defers reading the metadata, and any exception from a
             ' missing versions element, until enumeration begins.
             Yield e.Value.Trim()

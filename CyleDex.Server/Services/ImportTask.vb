@@ -179,8 +179,6 @@ Namespace Services
 		''' </summary>
 		Private Function SelectTranslation(source As Newtonsoft.Json.Linq.JObject) As Translation
 
-			Dim xns = System.Xml.Linq.XNamespace.None
-
 			' Check each translation file.
 			For Each pf In PluginFile.List(PluginID, "translation")
 				Dim meta = pf.GetMetadataXML().Root
@@ -197,7 +195,7 @@ Namespace Services
 				If String.IsNullOrWhiteSpace(version) Then Continue For
 
 				' Check for a match.
-				For Each v In meta.Elements(xns + "version").Select(Function(e) e.Value.Trim())
+				For Each v In meta.<version>.Select(Function(e) e.Value.Trim())
 
 					' Determine if the file supports the given version, and does not require other properties to be defined.
 					If version.Equals(v) AndAlso ValididateTranslation(meta, source) Then
@@ -219,8 +217,7 @@ Namespace Services
 		''' </summary>
 		Private Function ValididateTranslation(meta As System.Xml.Linq.XElement, source As Newtonsoft.Json.Linq.JObject) As Boolean
 
-			Dim xns = System.Xml.Linq.XNamespace.None
-			For Each e In meta.Elements(xns + "requires")
+			For Each e In meta.<requires>
 
 				' Get path.
 				Dim path As String = e.@path.Trim()
