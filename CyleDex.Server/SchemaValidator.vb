@@ -15,13 +15,13 @@ Friend NotInheritable Class SchemaValidator
         ValidateTranslation(XDocument.Load(file, LoadOptions.SetLineInfo), AddressOf DefaultHandler)
     End Sub
 
-    Friend Shared Sub ValidateTranslation(doc As XDocument, [handler] As ValidationEventHandler)
+    Friend Shared Sub ValidateTranslation(doc As XDocument, handler As ValidationEventHandler)
 
         Dim schemas As XmlSchemaSet = GetSchemas("Translation.xsd")
 
         ' Because a handler is supplied, schema errors go to it instead of throwing, so every
         ' problem gets reported.
-        doc.Validate(schemas, [handler])
+        doc.Validate(schemas, handler)
 
     End Sub
 
@@ -41,7 +41,7 @@ Friend NotInheritable Class SchemaValidator
 
     Private Shared Sub DefaultHandler(obj As Object, e As ValidationEventArgs)
 
-        If e.Severity = XmlSeverityType.[Error] Then
+        If e.Severity = XmlSeverityType.Error Then
             Log.ErrorFormat("Line {0}, {1}", e.Exception.LineNumber, e.Exception.Message)
         ElseIf e.Severity = XmlSeverityType.Warning Then
             Log.WarnFormat("Line {0}, {1}", e.Exception.LineNumber, e.Exception.Message)

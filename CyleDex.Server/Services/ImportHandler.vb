@@ -84,11 +84,11 @@ Namespace Services
         ''' </summary>
         Private Shared ReadOnly ValidTypes As HashSet(Of Integer) = New HashSet(Of Integer) From {
             JTokenType.Null,
-            JTokenType.[Date],
-            JTokenType.[Float],
-            JTokenType.[Integer],
-            JTokenType.[String],
-            JTokenType.[Boolean]
+            JTokenType.Date,
+            JTokenType.Float,
+            JTokenType.Integer,
+            JTokenType.String,
+            JTokenType.Boolean
         }
 
         Protected Function IsValidType(token As JToken) As Boolean
