@@ -313,8 +313,7 @@ Namespace Services
               ent.ACL.Add(ace.Identity, ace.Allowed, ace.Denied)
             Else
               ' Only add the ACE directly if the identity has an existing direct ACE in the ACL.
-              Dim aclType = ace.ACL.Type
-              If aclType = ACLType.Direct Then ent.ACL.Add(ace.Identity, ace.Allowed, ace.Denied)
+              If ace.ACL.Type = ACLType.Direct Then ent.ACL.Add(ace.Identity, ace.Allowed, ace.Denied)
             End If
           Next
         End If

@@ -507,7 +507,7 @@ Namespace Services
 					val = token.ToObject(Of Decimal)()
 				Else
 					Dim text As String = CStr(token).Trim()
-					Dim [decimal] As Decimal
+					Dim number As Decimal
 					' Parsing uses the current culture. Under en-US, "1,234.5" gives 1234.5 and
 					' "1.5e3" gives 1500. A culture that uses a comma as decimal separator reads
 					' the same text differently.
@@ -516,8 +516,8 @@ Namespace Services
 										 NumberStyles.AllowDecimalPoint Or NumberStyles.AllowThousands Or
 										 NumberStyles.AllowExponent
 
-					If Decimal.TryParse(text, STYLES, CultureInfo.CurrentCulture, [decimal]) Then
-						val = [decimal]
+					If Decimal.TryParse(text, STYLES, CultureInfo.CurrentCulture, number) Then
+						val = number
 					Else
 						OnError(tc, col, "Invalid decimal value: {0}", text)
 						Return
@@ -536,11 +536,11 @@ Namespace Services
 					val = token.ToObject(Of Integer)()
 				Else
 					Dim text As String = CStr(token).Trim()
-					Dim [integer] As Integer
+					Dim number As Integer
 					' Integers and strings that are out of range, or strings that contain a
 					' fractional part, such as "1.0", fail here and follow the column's error mode.
-					If Integer.TryParse(text, [integer]) Then
-						val = [integer]
+					If Integer.TryParse(text, number) Then
+						val = number
 					Else
 						OnError(tc, col, "Invalid integer value: {0}", text)
 						Return
@@ -559,9 +559,9 @@ Namespace Services
 					val = token.ToObject(Of Int64)()
 				Else
 					Dim text As String = CStr(token).Trim()
-					Dim [long] As Int64
-					If Int64.TryParse(text, [long]) Then
-						val = [long]
+					Dim number As Int64
+					If Int64.TryParse(text, number) Then
+						val = number
 					Else
 						OnError(tc, col, "Invalid integer value: {0}", text)
 						Return

@@ -198,7 +198,7 @@ Namespace Services
 				For Each v In meta.<version>.Select(Function(e) e.Value.Trim())
 
 					' Determine if the file supports the given version, and does not require other properties to be defined.
-					If version.Equals(v) AndAlso ValididateTranslation(meta, source) Then
+					If version.Equals(v) AndAlso ValidateTranslation(meta, source) Then
 						Return New Translation(pf.GetDocument(), pf.FileName)
 					End If
 
@@ -215,7 +215,7 @@ Namespace Services
 		''' token's string exactly and case-sensitively. A blank value checks only that the path is
 		''' present.
 		''' </summary>
-		Private Function ValididateTranslation(meta As System.Xml.Linq.XElement, source As Newtonsoft.Json.Linq.JObject) As Boolean
+		Private Function ValidateTranslation(meta As System.Xml.Linq.XElement, source As Newtonsoft.Json.Linq.JObject) As Boolean
 
 			For Each e In meta.<requires>
 
@@ -438,7 +438,7 @@ Namespace Services
 			End If
 
 			' Check for rollback.
-			If (Response.Prompt?.Rollback And True) Then
+			If Response.Prompt?.Rollback Then
 				Throw New TranslationException("Unable to import because a rules prompt forced a rollback.")
 			End If
 

@@ -135,7 +135,7 @@ Namespace Services.Manage
         Private Sub Validate(translation As Translation)
             AddInfo(VALIDATION_TRANSLATION, translation.Name)
             SetAction(VALIDATION_TRANSLATION, translation.Name)
-            Dim ErrorCount As Integer = 0
+            Dim errorCount As Integer = 0
             translation.Validate(Sub(sender As Object, e As ValidationEventArgs)
                                      Select Case e.Severity
                                          Case XmlSeverityType.Warning
@@ -145,11 +145,11 @@ Namespace Services.Manage
                                      End Select
                                      ' Warnings count as well as errors, so any reported issue
                                      ' fails the file.
-                                     ErrorCount += 1
+                                     errorCount += 1
                                  End Sub)
             ' Versions are checked and properties expanded only for a schema-valid file.
-            If ErrorCount > 0 Then
-                AddError("Found {0} validation error{1}.", ErrorCount, If(ErrorCount = 1, "", "s"))
+            If errorCount > 0 Then
+                AddError("Found {0} validation error{1}.", errorCount, If(errorCount = 1, "", "s"))
                 Throw New TranslationException(INVALID_TRANSLATION_FILE)
             End If
             Dim key As String = translation.GetVersionPath()
@@ -164,10 +164,10 @@ Namespace Services.Manage
             Try
                 translation.Populate()
             Catch x As PropertyExpander.Exception
-                Dim error1 As TaskMessageDTO = CreateError("Error: {0}", x.Message)
-                error1.AddInfo("Name: {0}", x.Name)
-                error1.AddInfo("Path: {0}", x.Path)
-                AddMessage(error1)
+                Dim msg As TaskMessageDTO = CreateError("Error: {0}", x.Message)
+                msg.AddInfo("Name: {0}", x.Name)
+                msg.AddInfo("Path: {0}", x.Path)
+                AddMessage(msg)
                 Throw New TranslationException(INVALID_TRANSLATION_FILE)
             End Try
         End Sub
