@@ -2,6 +2,7 @@ Imports System.Collections.Generic
 Imports Jade.Data
 Imports Jade.Data.Entities
 Imports Jade.Rules
+Imports Jade.Security
 Imports Jade.Server.Services.Tasks
 Imports Jade.Server.Validation.ErrorHandling
 Imports Jade.Services.Tasks
@@ -129,7 +130,7 @@ Namespace Services
 
 		Private Sub InitEntity()
 			LoadEntity(Request.EntityID)
-			If Not HasPermissions(Entity, 2) Then
+			If Not HasPermissions(Entity, PermissionTypes.Modify) Then
 				Throw New TranslationException("You do not have permissions to import data.")
 			End If
 		End Sub
@@ -180,12 +181,12 @@ Namespace Services
 		Private Function SelectTranslation(source As Newtonsoft.Json.Linq.JObject) As Translation
 
 			' Check each translation file.
-			For Each pf In PluginFile.List(PluginID, "translation")
+			For Each pf In PluginFile.List(PluginID, CyleDexServer.FILE_TYPE_TRANSLATION)
 				Dim meta = pf.GetMetadataXML().Root
 
 				' Get the version.
 				Dim path = meta.@path
-				If String.IsNullOrWhiteSpace(path) Then path = "CyleDex_Version"
+				If String.IsNullOrWhiteSpace(path) Then path = Translation.DEFAULT_VERSION_PATH
 				Dim value As Newtonsoft.Json.Linq.JToken = source.SelectToken(path)
 				If (value Is Nothing) Then Continue For
 				Dim version = CType(value, String)
@@ -257,11 +258,11 @@ Namespace Services
 		Private Function SaveEntityFile() As EntityFile
 
 			' Load the Plugin File.
-			Dim pf = EntityFile.Load(Entity.Id, "project", PluginID)
+			Dim pf = EntityFile.Load(Entity.Id, CyleDexServer.FILE_TYPE_PROJECT, PluginID)
 			If (pf Is Nothing) Then
-				pf = EntityFile.Create(Request.FilePath, Request.FileName, "project", Request.EntityID, PluginID)
+				pf = EntityFile.Create(Request.FilePath, Request.FileName, CyleDexServer.FILE_TYPE_PROJECT, Request.EntityID, PluginID)
 			Else
-				pf.Replace(Request.FilePath, Request.FileName, "project")
+				pf.Replace(Request.FilePath, Request.FileName, CyleDexServer.FILE_TYPE_PROJECT)
 			End If
 
 			Return pf

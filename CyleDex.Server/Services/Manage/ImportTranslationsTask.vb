@@ -122,11 +122,11 @@ Namespace Services.Manage
         End Function
 
         Private Sub DeleteTranslations()
-            PluginFile.DeleteFiles(PluginID, "translation")
+            PluginFile.DeleteFiles(PluginID, CyleDexServer.FILE_TYPE_TRANSLATION)
         End Sub
 
         Private Sub SaveTranslation(translation As Translation)
-            Dim file As New PluginFile(PluginID, translation.Name, "translation", Nothing)
+            Dim file As New PluginFile(PluginID, translation.Name, CyleDexServer.FILE_TYPE_TRANSLATION, Nothing)
             file.SetMetadataXML(translation.GetMetadata())
             file.SetStringContent(translation.GetContent())
             file.Persist()

@@ -41,7 +41,7 @@ Namespace Services.Manage
             ' File contents are read inside this block, before the session and transaction are
             ' disposed.
             Using session As New CoreSession, txn As New CoreTransaction
-                Dim files As List(Of PluginFile) = PluginFile.LoadFiles(pluginID, "translation", req.FileIDs)
+                Dim files As List(Of PluginFile) = PluginFile.LoadFiles(pluginID, CyleDexServer.FILE_TYPE_TRANSLATION, req.FileIDs)
                 ' The error text depends on how many IDs were requested, not on how many files
                 ' were loaded.
                 If files.Count = 0 Then
@@ -120,7 +120,7 @@ Namespace Services.Manage
             Dim rsp As New Global.CyleDex.Services.Manage.TranslationCollection
 
             Using session As New CoreSession, txn As New CoreTransaction
-                For Each file As PluginFile In PluginFile.List(pluginID, "translation")
+                For Each file As PluginFile In PluginFile.List(pluginID, CyleDexServer.FILE_TYPE_TRANSLATION)
 
                     Dim xml As XDocument = file.GetMetadataXML()
 
