@@ -7,6 +7,7 @@ Imports Jade.Services
 Imports Jade.Services.Tasks
 Imports Jade.Server.Services
 Imports ProspectDirector.Core.Plugins
+Imports CyleDex.Services.Manage
 
 Namespace Services.Manage
 
@@ -14,8 +15,8 @@ Namespace Services.Manage
     ''' Administrator operations on the plugin's "translation" files: export to a server work
     ''' directory, import as a task, and list by version.
     ''' </summary>
-    Friend NotInheritable Class ManageService : Inherits ServiceHost(Of Global.CyleDex.Services.Manage.IManageService, ManageService)
-        Implements Global.CyleDex.Services.Manage.IManageService
+    Friend NotInheritable Class ManageService : Inherits ServiceHost(Of IManageService, ManageService)
+        Implements IManageService
 
 #Region " Export Translations "
 
@@ -25,7 +26,7 @@ Namespace Services.Manage
         ''' ZIP.
         ''' </summary>
         <ServiceOperation>
-        Friend Function ExportTranslations(req As Global.CyleDex.Services.Manage.ExportRequest) As ServiceResponse(Of Global.CyleDex.Services.Manage.ExportDTO) Implements Global.CyleDex.Services.Manage.IManageService.ExportTranslations
+        Friend Function ExportTranslations(req As ExportRequest) As ServiceResponse(Of ExportDTO) Implements IManageService.ExportTranslations
             Dim pluginID As Guid = CyleDexServer.GetPlugin.PluginID.Value
 
             ' Save to temp directory on server ...
@@ -34,7 +35,7 @@ Namespace Services.Manage
 
             ' A new GUID as the base name keeps concurrent exports from overwriting each other.
             ' The extension is set once the output kind is known.
-            Dim rsp As New Global.CyleDex.Services.Manage.ExportDTO() With {
+            Dim rsp As New ExportDTO() With {
                 .FilePath = Path.Combine(workPath, Guid.NewGuid.ToString("D"))
             }
 
@@ -90,7 +91,7 @@ Namespace Services.Manage
 
             End Using
 
-            Return New ServiceResponse(Of Global.CyleDex.Services.Manage.ExportDTO)(rsp)
+            Return New ServiceResponse(Of ExportDTO)(rsp)
 
         End Function
 
@@ -99,7 +100,7 @@ Namespace Services.Manage
 #Region " Import Translations "
 
         <ServiceOperation>
-        Friend Function ImportTranslations(package As Global.CyleDex.Services.Manage.PackageDTO) As ServiceResponse(Of TaskDTO) Implements Global.CyleDex.Services.Manage.IManageService.ImportTranslations
+        Friend Function ImportTranslations(package As PackageDTO) As ServiceResponse(Of TaskDTO) Implements IManageService.ImportTranslations
             Dim pluginID As Guid = CyleDexServer.GetPlugin.PluginID.Value
             ' The response carries the TaskDTO returned by Run, not the outcome of the import.
             Dim task As TaskDTO = ImportTranslationsTask.Run(pluginID, package)
@@ -115,9 +116,9 @@ Namespace Services.Manage
         ''' appears several times, and a file with none is not listed.
         ''' </summary>
         <ServiceOperation>
-        Friend Function ListTranslations() As ServiceResponse(Of Global.CyleDex.Services.Manage.TranslationCollection) Implements Global.CyleDex.Services.Manage.IManageService.ListTranslations
+        Friend Function ListTranslations() As ServiceResponse(Of TranslationCollection) Implements IManageService.ListTranslations
             Dim pluginID As Guid = CyleDexServer.GetPlugin.PluginID.Value
-            Dim rsp As New Global.CyleDex.Services.Manage.TranslationCollection
+            Dim rsp As New TranslationCollection
 
             Using session As New CoreSession, txn As New CoreTransaction
                 For Each file As PluginFile In PluginFile.List(pluginID, CyleDexServer.FILE_TYPE_TRANSLATION)
@@ -126,7 +127,7 @@ Namespace Services.Manage
 
                     For Each xVer As XElement In xml.Root.Elements("version")
 
-                        Dim dto As New Global.CyleDex.Services.Manage.TranslationDTO() With {
+                        Dim dto As New TranslationDTO() With {
                             .ID = file.Id,
                             .Name = file.FileName,
                             .Version = xVer.Value.Trim,
@@ -142,8 +143,8 @@ Namespace Services.Manage
             End Using
 
             ' The result is ordered descending by Version.
-            Return New ServiceResponse(Of Global.CyleDex.Services.Manage.TranslationCollection)(
-                New Global.CyleDex.Services.Manage.TranslationCollection(rsp.OrderByDescending(Function(t) t.Version))
+            Return New ServiceResponse(Of TranslationCollection)(
+                New TranslationCollection(rsp.OrderByDescending(Function(t) t.Version))
             )
 
         End Function
