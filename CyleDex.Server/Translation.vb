@@ -68,7 +68,7 @@ Friend NotInheritable Class Translation
             Me.Extensions.Add(New Extension(e))
         Next
 
-        'Create the extension grouop definitions.
+        'Create the extension group definitions.
         For Each e In Me.Document.Root.<entities>.<extensions>
             Me.AddGroup(New ExtensionGroup(e))
         Next
@@ -230,7 +230,7 @@ Friend NotInheritable Class Translation
         End Sub
     End Class
 
-    'Represetns a node in the translation with a path.
+    'Represents a node in the translation with a path.
     Friend MustInherit Class PathNode
         Friend ReadOnly Property Path As String
         Friend ReadOnly Property Relative As Boolean = True

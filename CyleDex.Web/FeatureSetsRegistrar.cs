@@ -8,16 +8,16 @@ namespace CyleDex.Web {
         }
         
         public override void Register() {
-            FeatureSetDefinition actionSet1 = Configuration.Current.RegisterFeatureSet<CyleDex.Web.Actions.DownloadProjectAction>(null);
-            actionSet1.Modules.Add(new ProspectDirector.Web.UI.FeatureSets.Modules.CategoryOrder(new string[] {
+            FeatureSetDefinition downloadProjectSet = Configuration.Current.RegisterFeatureSet<CyleDex.Web.Actions.DownloadProjectAction>(null);
+            downloadProjectSet.Modules.Add(new ProspectDirector.Web.UI.FeatureSets.Modules.CategoryOrder(new string[] {
                         "Data",
                         "Behavior"}));
-            actionSet1.RegisterGroup("general", "General", new MicroEditorAssembler()).RegisterFeature<CyleDex.Web.Features.DownloadProjectFeature>();
-            FeatureSetDefinition actionSet2 = Configuration.Current.RegisterFeatureSet<CyleDex.Web.Actions.ImportProjectAction>(null);
-            actionSet2.Modules.Add(new ProspectDirector.Web.UI.FeatureSets.Modules.CategoryOrder(new string[] {
+            downloadProjectSet.RegisterGroup("general", "General", new MicroEditorAssembler()).RegisterFeature<CyleDex.Web.Features.DownloadProjectFeature>();
+            FeatureSetDefinition importProjectSet = Configuration.Current.RegisterFeatureSet<CyleDex.Web.Actions.ImportProjectAction>(null);
+            importProjectSet.Modules.Add(new ProspectDirector.Web.UI.FeatureSets.Modules.CategoryOrder(new string[] {
                         "Data",
                         "Behavior"}));
-            actionSet2.RegisterGroup("general", "General", new MicroEditorAssembler()).RegisterFeature<CyleDex.Web.Features.ImportProjectFeature>();
+            importProjectSet.RegisterGroup("general", "General", new MicroEditorAssembler()).RegisterFeature<CyleDex.Web.Features.ImportProjectFeature>();
         }
     }
 }

@@ -72,9 +72,9 @@ Namespace Services
         ''' </summary>
         Protected Function HasNullValue(tm As Translation.Member, token As JToken) As Boolean
             If token.Type = JTokenType.Null Then Return True
-            Dim tmp As String = CStr(token)
-            If String.IsNullOrWhiteSpace(tmp) Then Return True
-            If (tm.NullValues.Contains(tmp.Trim)) Then Return True
+            Dim text As String = CStr(token)
+            If String.IsNullOrWhiteSpace(text) Then Return True
+            If (tm.NullValues.Contains(text.Trim)) Then Return True
             Return False
         End Function
 

@@ -15,7 +15,7 @@ Namespace Services
 
         Friend Sub Process()
             ' With no validations, no messages are added.
-            If Translation.Validations.count = 0 Then Return
+            If Translation.Validations.Count = 0 Then Return
 
             AddInfo("Validating paths ...")
             SetAction("Validating paths ...")
@@ -69,7 +69,7 @@ Namespace Services
                 End If
             Next
 
-            If item.Rogue.count > 0 Then
+            If item.Rogue.Count > 0 Then
                 OnError(item, "Found unexpected values:")
             End If
 

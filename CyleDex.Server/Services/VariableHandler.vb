@@ -35,7 +35,7 @@ Namespace Services
         ' Optional is checked before Required. An optional missing member sets the variable to
         ' Nothing, a required one goes to OnError, and otherwise the variable is left unchanged.
         If item.Member.Optional Then
-          Args.Context.Item(item.ID) = Nothing
+          Args.Context(item.ID) = Nothing
         ElseIf item.Member.Required Then
           OnError(item, "Member path not found.")
         End If
