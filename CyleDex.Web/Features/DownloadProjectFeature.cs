@@ -22,8 +22,7 @@ namespace CyleDex.Web.Features {
         /// </summary>
         [FeatureEditors.Editors.Modifiers.Order(1)]
         [FeatureEditors.Editors.Modifiers.Category("Data")]
-        [FeatureEditors.Editors.Modifiers.Label("Entity ID", "The ID of the entity that is the target of the workbook download. Supports data tags (e" +
-            ".g., [[~/id]]).")]
+        [FeatureEditors.Editors.Modifiers.Label("Entity ID", "The ID of the entity that is the target of the workbook download. Supports data tags (e.g., [[~/id]]).")]
         [FeatureEditors.Editors.Modifiers.Required()]
         [FeatureEditors.Editors.StringEditor()]
         public string EntityId {

@@ -40,8 +40,7 @@ namespace CyleDex.Web.Features {
         /// </summary>
         [FeatureEditors.Editors.Modifiers.Order(1)]
         [FeatureEditors.Editors.Modifiers.Category("Data")]
-        [FeatureEditors.Editors.Modifiers.Label("Entity ID", "The ID of the entity that is the target of the import. Supports data tags (e.g., [[~/id" +
-            "]]).")]
+        [FeatureEditors.Editors.Modifiers.Label("Entity ID", "The ID of the entity that is the target of the import. Supports data tags (e.g., [[~/id]]).")]
         [FeatureEditors.Editors.Modifiers.Required()]
         [FeatureEditors.Editors.StringEditor()]
         public string EntityId {
@@ -130,8 +129,7 @@ namespace CyleDex.Web.Features {
         /// </summary>
         [FeatureEditors.Editors.Modifiers.Order(1)]
         [FeatureEditors.Editors.StringEditor()]
-        [FeatureEditors.Editors.Modifiers.Label("Folder ID", "The Custom ID of the folder into which a copy of the imported file will be stored. If" +
-            " no value is provided a copy will not be made.")]
+        [FeatureEditors.Editors.Modifiers.Label("Folder ID", "The Custom ID of the folder into which a copy of the imported file will be stored. If no value is provided a copy will not be made.")]
         [FeatureEditors.Editors.Modifiers.Category("Storage")]
         public string FolderId {
             get {
@@ -147,8 +145,7 @@ namespace CyleDex.Web.Features {
         /// </summary>
         [FeatureEditors.Editors.Modifiers.Order(2)]
         [FeatureEditors.Editors.Modifiers.Category("Storage")]
-        [FeatureEditors.Editors.Modifiers.Label("Document Type", "The Custom ID of the Document Type to assign to the copied import file. If no valu" +
-            "e is provided the default document type will be assigned.")]
+        [FeatureEditors.Editors.Modifiers.Label("Document Type", "The Custom ID of the Document Type to assign to the copied import file. If no value is provided the default document type will be assigned.")]
         [FeatureEditors.Editors.StringEditor()]
         public string DocumentType {
             get {
